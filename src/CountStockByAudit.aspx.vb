@@ -795,7 +795,7 @@ Partial Class Inventory_CountStockByAudit
                                     Next
                                 End If
                                 If POSInventoryPOROModule.POSInventoryPOROModule.StockCount_AddDocDetail(objDB, objCnn, docData.DocumentID, docData.DocumentShopID, MaterialIDs, BalanceAmounts, CountAmounts, UnitIDs, False, resultText) Then
-                                    If ClsWebInventory.Documents.Document_GetFileFromFTP("ftp://" & ftp & "/", "IN-BUP/", FTPUser, FTPPassword, filename & Now.ToString("HHmmss", InvC) & ".txt", path, ClsWebInventory.Documents.FTPOption.Send, resultText) Then
+                                    If ClsWebInventory.Documents.Document_GetFileFromFTP("ftp://" & ftp & "/", "IN-BUP/", FTPUser, FTPPassword, filename & ".txt", path, ClsWebInventory.Documents.FTPOption.Send, resultText) Then
                                         If Not ClsWebInventory.Documents.Document_GetFileFromFTP("ftp://" & ftp & "/", FTPPathRecv, FTPUser, FTPPassword, filename & ".txt", path, ClsWebInventory.Documents.FTPOption.Delete, resultText) Then
                                             ClientScript.RegisterStartupScript(Me.GetType, "myalert", "alert('!! Backup File count Stock fail.');", True)
                                         End If
