@@ -2,7 +2,7 @@
 INSERT INTO productlevel VALUES (1, 'S01', 'Main Store'), (2, 'S02', 'Branch Store');
 INSERT INTO staffrole VALUES (1, 'Manager', 1, 1, 1), (2, 'Clerk', 0, 0, 0);
 INSERT INTO staffroleinventory VALUES (1, 1), (1, 2), (2, 1);
-INSERT INTO staffs VALUES (1, 1, 'Somchai', 'Jaidee'), (2, 2, 'Suda', 'Rakngan');
+INSERT INTO staffs VALUES (1, 1, 'Somchai', 'Jaidee', 'admin'), (2, 2, 'Suda', 'Rakngan', 'suda');
 INSERT INTO materials VALUES (1, 'M001', 'Rice 5 kg'), (2, 'M002', 'Fish sauce'), (3, 'M003', 'Sugar 1 kg'), (4, 'M004', 'Cooking oil');
 INSERT INTO unitlarge VALUES (1, 'Bag'), (2, 'Bottle'), (3, 'Box');
 INSERT INTO materialunit VALUES (1, 1, 180, 1), (2, 2, 25, 1), (2, 3, 290, 0), (3, 1, 30, 1), (4, 2, 55, 1);

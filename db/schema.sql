@@ -4,7 +4,8 @@ CREATE TABLE productlevel (productlevelid INT PRIMARY KEY, productlevelcode VARC
 CREATE TABLE staffrole (staffroleid INT PRIMARY KEY, staffrolename VARCHAR(50) NOT NULL, canpodocument TINYINT(1) NOT NULL DEFAULT 0,
   canapprovedocument TINYINT(1) NOT NULL DEFAULT 0, cancanceldocument TINYINT(1) NOT NULL DEFAULT 0);
 CREATE TABLE staffroleinventory (staffroleid INT NOT NULL, productlevelid INT NOT NULL, PRIMARY KEY (staffroleid, productlevelid));
-CREATE TABLE staffs (staffid INT PRIMARY KEY, staffroleid INT NOT NULL, stafffirstname VARCHAR(50) NOT NULL, stafflastname VARCHAR(50) NOT NULL);
+-- loginname is the user name the staff signs in with
+CREATE TABLE staffs (staffid INT PRIMARY KEY, staffroleid INT NOT NULL, stafffirstname VARCHAR(50) NOT NULL, stafflastname VARCHAR(50) NOT NULL, loginname VARCHAR(50) NOT NULL UNIQUE);
 CREATE TABLE materials (materialid INT PRIMARY KEY, materialcode VARCHAR(50) NOT NULL UNIQUE, materialname VARCHAR(100) NOT NULL);
 CREATE TABLE unitlarge (unitlargeid INT PRIMARY KEY, unitlargename VARCHAR(50) NOT NULL);
 CREATE TABLE materialunit (materialid INT NOT NULL, unitlargeid INT NOT NULL, defaultprice DECIMAL(18,4) NOT NULL DEFAULT 0,

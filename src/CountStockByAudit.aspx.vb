@@ -63,11 +63,16 @@ Partial Class Inventory_CountStockByAudit
             Else
                 Response.Redirect("../logout.aspx")
             End If
+            Dim staff As ClsWebInventory.Staff_Data
+            If Not ClsWebInventory.Staffs.StaffInfo(objDB, objCnn, staffID, staff, "") OrElse staff.LoginName <> User.Identity.Name OrElse staff.StaffRoleID <> staffRoleID Then
+                Response.Redirect("../logout.aspx") 'staff และ role ต้องเป็นของผู้ที่ sign in อยู่
+            End If
             pms_url = "&LangID=" & langID & "&StaffID=" & staffID & "&StaffRoleID=" & staffRoleID & "&InvenID=" & Request.QueryString("InvenID")
             Dim msg As String = ""
             Dim lsShop As New List(Of ClsWebInventory.Shop_Data)
             ClsWebInventory.Shops.InventoryDefault(objDB, objCnn, staffRoleID, lsShop, msg) 'ตรวจสอบสิทธิ์การเข้าถึงของ staff คนปัจจุบัน
             InvId = CInt(Request.QueryString("InvenID")) 'InvId ใช้ในการดึงข้อมูล Inventory ใด
+            If Not lsShop.Exists(Function(s) s.ProductLevelID = InvId) Then Response.Redirect("../logout.aspx")
             docData = New POSInventoryPOROModule.Document_Data
             Call ClsWebInventory.Shops.ClearCurrentStaffAccessDocument(objDB, objCnn, CInt(0), DocumentTypeID)
             objInv = New POSInventoryPOROModule.POSInventoryPOROModule(objDB, objCnn, staffID, InvId, langID)
@@ -150,6 +155,7 @@ Partial Class Inventory_CountStockByAudit
             msgCheckMaterial = ListLangData(4).Lang
 
         Catch ex As Exception
+            msgResponse.Text = ex.Message
 
         End Try
     End Sub
@@ -543,6 +549,7 @@ Partial Class Inventory_CountStockByAudit
         End If
         If LoadNewDocument(ShopID, DocID, 0, 0, msg) Then
             If docData.DocDetailList.Count > 0 Then
+                Dim trans As MySqlTransaction = objCnn.BeginTransaction() 'อนุมัติพร้อมเอกสารปรับเพิ่ม/ลด ทั้งหมดหรือไม่มีเลย
                 If ApproveDocument(docData, msg) = True Then
                     Dim ShopData As ClsWebInventory.Shop_Data
                     ClsWebInventory.Shops.ShopInfo(objDB, objCnn, InvId, ShopData, msg)
@@ -564,7 +571,7 @@ Partial Class Inventory_CountStockByAudit
                     If ListStockCountAdj.Count > 0 Then
                         docDataAdj = New POSInventoryPOROModule.Document_Data
                         errMsg1 = ""
-                        If objInv.NewPODirectRODocument(58, InvId, docDataAdj, errMsg1) Then
+                        If objInv.NewPODirectRODocument(58, InvId, docDataAdj, msg) Then
                             If objInv.SaveDirectRODocumentDataIntoDB(docDataAdj, InvId, docData.DocumentDate, CInt(0), CInt(0), CInt(0), "Add From Adjust Stock", "", msg) Then
                                 objDB.sqlExecute("UPDATE document SET documentidref=" & docData.DocumentID & " ,docidrefshopid=" & docData.DocumentShopID & " WHERE documentid=" & docDataAdj.DocumentID & " AND shopid=" & docDataAdj.DocumentShopID & ";", objCnn)
                                 For i = 0 To ListStockCountAdj.Count - 1
@@ -590,7 +597,7 @@ Partial Class Inventory_CountStockByAudit
                     If ListStockCountReduce.Count > 0 Then
                         docDataReduce = New POSInventoryPOROModule.Document_Data
                         errMsg1 = ""
-                        If objInv.NewPODirectRODocument(59, InvId, docDataReduce, errMsg1) Then
+                        If objInv.NewPODirectRODocument(59, InvId, docDataReduce, msg) Then
                             If objInv.SaveDirectRODocumentDataIntoDB(docDataReduce, InvId, docData.DocumentDate, CInt(0), CInt(0), CInt(0), "Reduce From Adjust Stock", "", msg) Then
                                 objDB.sqlExecute("UPDATE document SET documentidref=" & docData.DocumentID & " ,docidrefshopid=" & docData.DocumentShopID & " WHERE documentid=" & docDataReduce.DocumentID & " AND shopid=" & docDataReduce.DocumentShopID & ";", objCnn)
                                 For n = 0 To ListStockCountReduce.Count - 1
@@ -609,9 +616,15 @@ Partial Class Inventory_CountStockByAudit
                             End If
                         End If
                     End If
-                    objDB.sqlExecute("Drop Table " & TableTemp, objCnn)
+                    If msg = "" Then 'ไม่มีขั้นตอนใดแจ้งข้อผิดพลาด
+                        trans.Commit()
+                        objDB.sqlExecute("Drop Table " & TableTemp, objCnn)
 
-                    Response.Redirect("CountStockByAudit.aspx?Action=2&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & pms_url)
+                        Response.Redirect("CountStockByAudit.aspx?Action=2&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & pms_url)
+                    Else
+                        trans.Rollback()
+                        ClientScript.RegisterStartupScript(Me.GetType, "myalert", "alert('!! Approve Document Fail.');", True)
+                    End If
                 Else
                     ClientScript.RegisterStartupScript(Me.GetType, "myalert", "alert('!! Approve Document Fail.');", True)
                 End If
@@ -629,7 +642,7 @@ Partial Class Inventory_CountStockByAudit
         SessID = Session.SessionID
         If ClsWebInventory.Documents.Document_CheckInitailStock(objDB, objCnn, StartDate, InvId) Then
             Dim dt As New DataTable
-            dt = objDB.List("SELECT * FROM document WHERE documenttypeid=57 AND shopid=3 AND documentdate='2012-10-12' AND documentstatus=1", objCnn)
+            dt = objDB.List("SELECT * FROM document WHERE documenttypeid=57 AND shopid=@p0 AND documentdate=@p1 AND documentstatus=1", objCnn, InvId, Now.Date)
             If dt.Rows.Count > 0 Then
                 If LoadNewDocument(dt.Rows(0).Item("shopid"), dt.Rows(0).Item("DocumentID"), 0, 0, resultText) Then
                     DisableButton(docData)
@@ -702,6 +715,8 @@ Partial Class Inventory_CountStockByAudit
                     End If
                     If POSInventoryPOROModule.POSInventoryPOROModule.StockCount_AddDocDetail(objDB, objCnn, documentID, documentShopID, MaterialIDs, BalanceAmounts, CountAmounts, UnitIDs, False, resultText) Then
                         Response.Redirect("CountStockByAudit.aspx?Action=2&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & pms_url)
+                    Else
+                        ClientScript.RegisterStartupScript(Me.GetType, "myalert", "alert('!!Create Document Fail.');", True)
                     End If
                 Else
                     objDB.sqlExecute("Delete From document Where DocumentID=" & documentID & " And ShopID=" & InvId, objCnn)
@@ -711,7 +726,7 @@ Partial Class Inventory_CountStockByAudit
                 ClientScript.RegisterStartupScript(Me.GetType, "myalert", "alert('!!Please Count Stock config.');", True)
             End If
         Catch ex As Exception
-
+            ClientScript.RegisterStartupScript(Me.GetType, "myalert", "alert('!!Create Document Fail.');", True)
         End Try
     End Sub
 

@@ -17,6 +17,9 @@ Partial Public Class Inventory_SearchDocument
         Dim langID As Integer = CInt(Request.QueryString("LangID"))
         Dim pms_url As String = "&LangID=" & langID & "&StaffID=" & Request.QueryString("StaffID") & "&StaffRoleID=" & Request.QueryString("StaffRoleID") & "&InvenID=" & Request.QueryString("InvenID")
         objCnn = objDB.EstablishConnection
+        Dim staff As ClsWebInventory.Staff_Data, lsShop As New List(Of ClsWebInventory.Shop_Data)
+        If Not ClsWebInventory.Staffs.StaffInfo(objDB, objCnn, CInt(Request.QueryString("StaffID")), staff, "") OrElse staff.LoginName <> User.Identity.Name OrElse staff.StaffRoleID <> CInt(Request.QueryString("StaffRoleID")) OrElse
+            Not ClsWebInventory.Shops.InventoryDefault(objDB, objCnn, staff.StaffRoleID, lsShop, "") OrElse Not lsShop.Exists(Function(s) s.ProductLevelID = CInt(Request.QueryString("InvenID"))) Then Response.Redirect("../logout.aspx")
 
         Dim ListLangData As List(Of pRoMiSeLanguage.Language_Data) = pRoMiSeLanguage.pRoMiSeLanguage.ListLangInfo(10020, 1, -1, langID, Request.PhysicalApplicationPath & "\Resources\Language02.xml")
         lt.Text = ListLangData(0).Lang

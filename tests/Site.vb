@@ -54,8 +54,9 @@ Public Class Browser
     Private ReadOnly client As New Net.Http.HttpClient(New Net.Http.HttpClientHandler With {.CookieContainer = New Net.CookieContainer}) With {.BaseAddress = New Uri("http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("PORT"), "8080") & "/")}
     Public Url As String
 
-    Public Sub New(Optional ByVal signIn As Boolean = True)
-        If signIn Then Post("logout.aspx", Open("logout.aspx"), New Dictionary(Of String, String) From {{"txtUser", "admin"}, {"txtPassword", "admin"}, {"btnSignIn", "Sign in"}})
+    'user "" stays signed out; the sample's users have their name as password
+    Public Sub New(Optional ByVal user As String = "admin")
+        If user <> "" Then Post("logout.aspx", Open("logout.aspx"), New Dictionary(Of String, String) From {{"txtUser", user}, {"txtPassword", user}, {"btnSignIn", "Sign in"}})
     End Sub
 
     Public Function Open(ByVal path As String) As String

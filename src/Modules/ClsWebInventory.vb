@@ -9,6 +9,8 @@ Namespace ClsWebInventory
     Public Class Staff_Data
         Public StaffFirstName As String
         Public StaffLastName As String
+        Public StaffRoleID As Integer
+        Public LoginName As String
     End Class
 
     Public Class ListItem_Data
@@ -63,12 +65,13 @@ Namespace ClsWebInventory
 
     Public Class Staffs
         Public Shared Function StaffInfo(ByVal objDB As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySqlConnection, ByVal staffID As Integer, ByRef staff As Staff_Data, ByRef resultText As String) As Boolean
-            Dim dt As DataTable = objDB.List("SELECT stafffirstname, stafflastname FROM staffs WHERE staffid=@p0", objCnn, staffID)
+            Dim dt As DataTable = objDB.List("SELECT stafffirstname, stafflastname, staffroleid, loginname FROM staffs WHERE staffid=@p0", objCnn, staffID)
             If dt.Rows.Count = 0 Then
                 resultText = "Staff not found."
                 Return False
             End If
-            staff = New Staff_Data With {.StaffFirstName = CStr(dt.Rows(0)("stafffirstname")), .StaffLastName = CStr(dt.Rows(0)("stafflastname"))}
+            staff = New Staff_Data With {.StaffFirstName = CStr(dt.Rows(0)("stafffirstname")), .StaffLastName = CStr(dt.Rows(0)("stafflastname")),
+                .StaffRoleID = CInt(dt.Rows(0)("staffroleid")), .LoginName = CStr(dt.Rows(0)("loginname"))}
             Return True
         End Function
     End Class
