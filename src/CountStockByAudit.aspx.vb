@@ -74,7 +74,7 @@ Partial Class Inventory_CountStockByAudit
             InvId = CInt(Request.QueryString("InvenID")) 'InvId ใช้ในการดึงข้อมูล Inventory ใด
             If Not lsShop.Exists(Function(s) s.ProductLevelID = InvId) Then Response.Redirect("../logout.aspx")
             docData = New POSInventoryPOROModule.Document_Data
-            Call ClsWebInventory.Shops.ClearCurrentStaffAccessDocument(objDB, objCnn, CInt(0), DocumentTypeID)
+            Call ClsWebInventory.Shops.ClearCurrentStaffAccessDocument(objDB, objCnn, 0, DocumentTypeID)
             objInv = New POSInventoryPOROModule.POSInventoryPOROModule(objDB, objCnn, staffID, InvId, langID)
             SetLanguage() 'เปลี่ยนแปลงภาษา
             xUtilsFunc.FormatParam(formatObject, langID, objCnn)
@@ -82,7 +82,7 @@ Partial Class Inventory_CountStockByAudit
             InvC = New System.Globalization.CultureInfo("en-US")
 
             If Not Page.IsPostBack Then
-                If CDbl(Request.QueryString("Action")) = CDbl(2) Then
+                If CDbl(Request.QueryString("Action")) = 2 Then
                     If LoadNewDocument(CInt(Request.QueryString("DocumentShopID")), CInt(Request.QueryString("DocumentID")), CInt(Request.QueryString("OldDocumentShopID")), CInt(Request.QueryString("OldDocumentID")), msg) Then
                         DisableButton(docData)
                         ShowReport(docData, FocusControl.Initail)
@@ -178,11 +178,11 @@ Partial Class Inventory_CountStockByAudit
 
 
         If Request.QueryString("Action") IsNot Nothing Then
-            If CDbl(Request.QueryString("Action")) = CDbl(2) Then
+            If CDbl(Request.QueryString("Action")) = 2 Then
                 btnSaveMaterial.Visible = True
                 btnDelete.Visible = True
                 btnCancelMaterial.Visible = False
-            ElseIf CDbl(Request.QueryString("Action")) = CDbl(3) Then
+            ElseIf CDbl(Request.QueryString("Action")) = 3 Then
                 btnSaveMaterial.Visible = True
                 btnDelete.Visible = False
                 btnCancelMaterial.Visible = True
@@ -214,7 +214,7 @@ Partial Class Inventory_CountStockByAudit
 
 
         bts.InnerHtml = "<button id=""btnSearchMaterial"" type=""button"" runat=""server"" style=""width: 100%;"" onclick=""JavaScript: " & "newWindow = window.open( '../Inventory/SearchMaterials.aspx?" & _
-                                     "Action=" & CStr(Request.QueryString("Action")) & "&RequestFormID=ReceiveFromTransfer&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & "" & pms_url & "" & "', '', " & _
+                                     "Action=" & Request.QueryString("Action") & "&RequestFormID=ReceiveFromTransfer&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & pms_url & "', '', " & _
                                      "'width=800,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">...</button>"
         Dim StrDocDetailAdd As New System.Text.StringBuilder
         Dim StrDocDetailEdit As New System.Text.StringBuilder
@@ -324,8 +324,8 @@ Partial Class Inventory_CountStockByAudit
         btnDelete.Attributes("onclick") = "if (! confirm('" & msgDelete & "')) return false;"
         btnCreateDocument.Attributes("onclick") = "if (! confirm('Do you want to create new document?')) return false;"
         btnLoadStockCountConfig.Attributes("onclick") = "if (! confirm('Do you want to config new material for stock count?')) return false;"
-        Select Case CInt(docData.DocumentStatus)
-            Case CInt(0)
+        Select Case docData.DocumentStatus
+            Case 0
                 'สถานะ 0 : สร้างเอกสาร
                 btnCreateDocument.Disabled = True
                 btnSeachDocument.Disabled = True
@@ -354,7 +354,7 @@ Partial Class Inventory_CountStockByAudit
                 btnCancelDocment.Style.Add("display", "none")
                 btnDownloadFile.Style.Add("display", "none")
                 Page.ClientScript.RegisterStartupScript(Me.GetType, "KEY", OnclickApprove, True)
-            Case CInt(1)
+            Case 1
                 'สถานะ 1 : saved คือ สร้างเอกสารและ save แล้ว ยังไม่ approve
                 btnCreateDocument.Disabled = False
                 btnSeachDocument.Disabled = False
@@ -371,7 +371,7 @@ Partial Class Inventory_CountStockByAudit
                 End If
 
                 btnDownloadFile.Disabled = False
-            Case CInt(2), CInt(3), CInt(4)
+            Case 2, 3, 4
                 'สถานะ 2, 3, 4 : ปิดปุ่ม Approve, UploadFile, DownloadFile
                 If objInv.StaffCanPODocument = True Then
                     btnCreateDocument.Disabled = False
@@ -390,7 +390,7 @@ Partial Class Inventory_CountStockByAudit
                 btnUploadFile.Style.Add("display", "none")
                 btnAppove.Style.Add("display", "none")
                 btnDownloadFile.Style.Add("display", "none")
-            Case CInt(99)
+            Case 99
                 'สถานะ 99 : Canceled
                 If objInv.StaffCanPODocument = True Then
                     btnCreateDocument.Disabled = False
@@ -572,7 +572,7 @@ Partial Class Inventory_CountStockByAudit
                         docDataAdj = New POSInventoryPOROModule.Document_Data
                         errMsg1 = ""
                         If objInv.NewPODirectRODocument(58, InvId, docDataAdj, msg) Then
-                            If objInv.SaveDirectRODocumentDataIntoDB(docDataAdj, InvId, docData.DocumentDate, CInt(0), CInt(0), CInt(0), "Add From Adjust Stock", "", msg) Then
+                            If objInv.SaveDirectRODocumentDataIntoDB(docDataAdj, InvId, docData.DocumentDate, 0, 0, 0, "Add From Adjust Stock", "", msg) Then
                                 objDB.sqlExecute("UPDATE document SET documentidref=" & docData.DocumentID & " ,docidrefshopid=" & docData.DocumentShopID & " WHERE documentid=" & docDataAdj.DocumentID & " AND shopid=" & docDataAdj.DocumentShopID & ";", objCnn)
                                 For i = 0 To ListStockCountAdj.Count - 1
                                     ReDim Preserve MaterialIDs(MaterialIDs.Length)
@@ -598,7 +598,7 @@ Partial Class Inventory_CountStockByAudit
                         docDataReduce = New POSInventoryPOROModule.Document_Data
                         errMsg1 = ""
                         If objInv.NewPODirectRODocument(59, InvId, docDataReduce, msg) Then
-                            If objInv.SaveDirectRODocumentDataIntoDB(docDataReduce, InvId, docData.DocumentDate, CInt(0), CInt(0), CInt(0), "Reduce From Adjust Stock", "", msg) Then
+                            If objInv.SaveDirectRODocumentDataIntoDB(docDataReduce, InvId, docData.DocumentDate, 0, 0, 0, "Reduce From Adjust Stock", "", msg) Then
                                 objDB.sqlExecute("UPDATE document SET documentidref=" & docData.DocumentID & " ,docidrefshopid=" & docData.DocumentShopID & " WHERE documentid=" & docDataReduce.DocumentID & " AND shopid=" & docDataReduce.DocumentShopID & ";", objCnn)
                                 For n = 0 To ListStockCountReduce.Count - 1
                                     ReDim Preserve MaterialIDs(MaterialIDs.Length)
@@ -667,7 +667,7 @@ Partial Class Inventory_CountStockByAudit
                 ListStockCount = POSInventoryStockCardModule.StockCardModule.OtherStockCountViewDetail(objDB, objCnn, ls, InvId, DateForm, DateTo, 4, 1, 1, 1, 1, SessID)
                 If ListStockCount.Rows.Count > 0 Then
                     If objInv.NewPODirectRODocument(DocumentTypeID, InvId, docData, "") Then
-                        If objInv.SaveDirectRODocumentDataIntoDB(docData, InvId, Now.Date, CInt(0), 0, 0, "Count Stock By Audit", "", resultText) Then
+                        If objInv.SaveDirectRODocumentDataIntoDB(docData, InvId, Now.Date, 0, 0, 0, "Count Stock By Audit", "", resultText) Then
                             hdfDocumentID.Value = docData.DocumentID
                             hdfDocumentShopID.Value = docData.DocumentShopID
                             CreateTempBalanceStock(docData.DocumentDate, docData.DocumentID, docData.DocumentShopID, ListStockCount)
