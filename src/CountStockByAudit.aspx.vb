@@ -19,7 +19,6 @@ Partial Class Inventory_CountStockByAudit
     Dim objInv As POSInventoryPOROModule.POSInventoryPOROModule
     Dim InvC As System.Globalization.CultureInfo
     Dim InvId As Integer = 1
-    Dim toInvID As Integer = 0
     Dim langID As Integer = 1
     Dim staffID As Integer = 2
     Dim staffRoleID As Integer = 2
@@ -115,7 +114,6 @@ Partial Class Inventory_CountStockByAudit
 
     Sub SetLanguage()
         Try
-            Dim xType As Integer = 0
             Dim langFileName As String = "Language02.xml"
             Dim langFile As String = Request.PhysicalApplicationPath
             langFile = langFile & "\Resources\"
@@ -160,20 +158,10 @@ Partial Class Inventory_CountStockByAudit
         End Try
     End Sub
     Sub ShowReport(ByVal objDocData As POSInventoryPOROModule.Document_Data, ByVal actionBy As FocusControl)
-        Dim StrOnclick As String = ""
-        Dim StrOnclick2 As String = ""
-        Dim StarOnbeforerunscript As String = ""
-        Dim count As Integer = 0
-        Dim TotalCalAmount As Decimal
         Dim indexList As Integer = 0
-        Dim FocusId As Integer = 0
         Dim CTranferStylebg As String = ""
-        Dim CTranferStyleDisplay As String = ""
         Dim CStyleDiscount As String = ""
-        Dim FoundZeroAmount As Boolean = False
-        Dim StrOnclick3 As String = ""
         Dim CStyle As String = ""
-        Dim DocDetailID As Integer = 0
         Dim Amount As Decimal = 0
 
 
@@ -300,10 +288,7 @@ Partial Class Inventory_CountStockByAudit
 
     End Sub
     Function ShopInfo(ByVal selShop As Integer) As String
-        Dim Result As String = ""
-        Dim msg As String = ""
-        Dim lsShop As New List(Of ClsWebInventory.Shop_Data)
-        lsShop = ClsWebInventory.Shops.GetInventoryView(objDB, objCnn, InvId, staffRoleID)
+        Dim lsShop As List(Of ClsWebInventory.Shop_Data) = ClsWebInventory.Shops.GetInventoryView(objDB, objCnn, InvId, staffRoleID)
         Dim xi As Integer = 0
         Dim ShopName As String = ""
         If lsShop.Count > 0 Then
@@ -317,8 +302,7 @@ Partial Class Inventory_CountStockByAudit
         Return ShopName
     End Function
     Sub DisableButton(ByVal docData As POSInventoryPOROModule.Document_Data)
-        Dim OnclickApprove As String = ""
-        OnclickApprove = "window.open('SearchDocument.aspx?RequestFormID=CountStockByAudit&DocumentTypeID=57&DocumentID=" + hdfDocumentID.Value + "&DocumentShopID=" + hdfDocumentShopID.Value + pms_url + "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
+        Dim OnclickApprove As String = "window.open('SearchDocument.aspx?RequestFormID=CountStockByAudit&DocumentTypeID=57&DocumentID=" + hdfDocumentID.Value + "&DocumentShopID=" + hdfDocumentShopID.Value + pms_url + "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
         btnAppove.Attributes("onclick") = "if (! confirm('" & msgApprove & "')) return false;"
         btnCancelDocment.Attributes("onclick") = "if (! confirm('" & msgCancel & "')) return false;"
         btnDelete.Attributes("onclick") = "if (! confirm('" & msgDelete & "')) return false;"
@@ -413,8 +397,6 @@ Partial Class Inventory_CountStockByAudit
     Public Sub UnitName(ByVal docData As POSInventoryPOROModule.Document_Data, ByVal actionby As FocusControl, ByVal editDocDetailID As Integer, ByVal materialID As Integer, ByVal selUnitID As Integer, ByVal ShopID As Integer)
         Dim unitItem As System.Web.UI.WebControls.ListItem
         Dim ls As New List(Of POSInventoryPOROModule.MaterialUnitForDocDetail_Data)
-        Dim ErrMsg As String = ""
-        Dim path As String = ""
         ddlUnit.Items.Clear()
         Dim selectedunit As Integer = 0
         Dim pricelargeunit As Decimal = Zero
@@ -462,17 +444,11 @@ Partial Class Inventory_CountStockByAudit
         Return result
     End Function
     Function SaveDocument(ByVal DocumentDate As Date, ByVal note As String, ByVal invoiceNo As String, ByRef resultText As String) As Boolean
-        If objInv.SaveROFromTransferDocumentDataIntoDB(docData, DocumentDate, note, invoiceNo, resultText) = True Then
-            Return True
-        Else
-            Return False
-        End If
+        Return objInv.SaveROFromTransferDocumentDataIntoDB(docData, DocumentDate, note, invoiceNo, resultText)
     End Function
 
     Function CancelDocment(ByRef docData As POSInventoryPOROModule.Document_Data, ByRef resultText As String) As Boolean
-        Dim flg As Boolean = False
-        flg = objInv.CancelDocument(docData, resultText)
-        If flg Then
+        If objInv.CancelDocument(docData, resultText) Then
             objDB.sqlExecute("UPDATE document SET documentstatus=99 WHERE DocumentIDRef=" & docData.DocumentID & " AND docidrefshopid=" & docData.DocumentShopID & ";", objCnn)
             Return True
         Else
@@ -480,13 +456,7 @@ Partial Class Inventory_CountStockByAudit
         End If
     End Function
     Function ApproveDocument(ByRef docData As POSInventoryPOROModule.Document_Data, ByRef resultText As String) As Boolean
-        Dim flg As Boolean = False
-        flg = objInv.ApprovePODocumentData(docData, resultText)
-        If flg Then
-            Return True
-        Else
-            Return False
-        End If
+        Return objInv.ApprovePODocumentData(docData, resultText)
     End Function
     Function CheckDocument(ByVal StaffID As Integer, ByRef resultText As String, ByRef foundDocument As Boolean, ByRef docData As POSInventoryPOROModule.Document_Data) As Boolean
         If objInv.SearchWorkingDocumentForThisStaff(StaffID, DocumentTypeID, foundDocument, docData, resultText) Then
@@ -530,8 +500,7 @@ Partial Class Inventory_CountStockByAudit
     End Sub
 
     Protected Sub btnSeachDocument_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSeachDocument.ServerClick
-        Dim OnclickApprove As String = ""
-        OnclickApprove = "window.open('SearchDocument.aspx?RequestFormID=CountStockByAudit&DocumentTypeID=57&DocumentID=" + hdfDocumentID.Value + "&DocumentShopID=" + hdfDocumentShopID.Value + pms_url + "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
+        Dim OnclickApprove As String = "window.open('SearchDocument.aspx?RequestFormID=CountStockByAudit&DocumentTypeID=57&DocumentID=" + hdfDocumentID.Value + "&DocumentShopID=" + hdfDocumentShopID.Value + pms_url + "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
         Page.ClientScript.RegisterStartupScript(Me.GetType, "KEY", OnclickApprove, True)
     End Sub
 
@@ -555,22 +524,14 @@ Partial Class Inventory_CountStockByAudit
                     ClsWebInventory.Shops.ShopInfo(objDB, objCnn, InvId, ShopData, msg)
                     Dim TableTemp As String = ShopData.ProductLevelCode & "_" & docData.DocumentDate.ToString("yyMMdd", InvC)
                     Dim ListStockCountAdj, ListStockCountReduce As List(Of ClsWebInventory.FileTemplateForImportExportStockCount)
-                    ListStockCountAdj = New List(Of ClsWebInventory.FileTemplateForImportExportStockCount)
                     ListStockCountAdj = ClsWebInventory.Documents.Document_GetMaterailForCreateDocumentAddReduce(objDB, objCnn, TableTemp, ClsWebInventory.Documents.SearchMaterailFor.Adj, msg)
-                    ListStockCountReduce = New List(Of ClsWebInventory.FileTemplateForImportExportStockCount)
                     ListStockCountReduce = ClsWebInventory.Documents.Document_GetMaterailForCreateDocumentAddReduce(objDB, objCnn, TableTemp, ClsWebInventory.Documents.SearchMaterailFor.Reduce, msg)
                     Dim MaterialIDs(-1) As Integer
                     Dim BalanceAmounts(-1) As Decimal
                     Dim DiffAmount(-1) As Decimal
                     Dim UnitIDs(-1) As Integer
-                    Dim errMsg1 As String
-                    Dim MaterialIDsRe(-1) As Integer
-                    Dim BalanceAmountsRe(-1) As Decimal
-                    Dim DiffAmountRe(-1) As Decimal
-                    Dim UnitIDsRe(-1) As Integer
                     If ListStockCountAdj.Count > 0 Then
                         docDataAdj = New POSInventoryPOROModule.Document_Data
-                        errMsg1 = ""
                         If objInv.NewPODirectRODocument(58, InvId, docDataAdj, msg) Then
                             If objInv.SaveDirectRODocumentDataIntoDB(docDataAdj, InvId, docData.DocumentDate, 0, 0, 0, "Add From Adjust Stock", "", msg) Then
                                 objDB.sqlExecute("UPDATE document SET documentidref=" & docData.DocumentID & " ,docidrefshopid=" & docData.DocumentShopID & " WHERE documentid=" & docDataAdj.DocumentID & " AND shopid=" & docDataAdj.DocumentShopID & ";", objCnn)
@@ -596,7 +557,6 @@ Partial Class Inventory_CountStockByAudit
                     ReDim UnitIDs(-1)
                     If ListStockCountReduce.Count > 0 Then
                         docDataReduce = New POSInventoryPOROModule.Document_Data
-                        errMsg1 = ""
                         If objInv.NewPODirectRODocument(59, InvId, docDataReduce, msg) Then
                             If objInv.SaveDirectRODocumentDataIntoDB(docDataReduce, InvId, docData.DocumentDate, 0, 0, 0, "Reduce From Adjust Stock", "", msg) Then
                                 objDB.sqlExecute("UPDATE document SET documentidref=" & docData.DocumentID & " ,docidrefshopid=" & docData.DocumentShopID & " WHERE documentid=" & docDataReduce.DocumentID & " AND shopid=" & docDataReduce.DocumentShopID & ";", objCnn)
@@ -636,13 +596,11 @@ Partial Class Inventory_CountStockByAudit
 
     Protected Sub btnCreateDocument_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCreateDocument.ServerClick
         Dim StartDate As Date = New Date(Now.Year, Now.Month, 1)
-        Dim ls As New DataTable
-        Dim ListStockCount As New DataTable
-        Dim SessID As String
-        SessID = Session.SessionID
+        Dim ls As DataTable
+        Dim ListStockCount As DataTable
+        Dim SessID As String = Session.SessionID
         If ClsWebInventory.Documents.Document_CheckInitailStock(objDB, objCnn, StartDate, InvId) Then
-            Dim dt As New DataTable
-            dt = objDB.List("SELECT * FROM document WHERE documenttypeid=57 AND shopid=@p0 AND documentdate=@p1 AND documentstatus=1", objCnn, InvId, Now.Date)
+            Dim dt As DataTable = objDB.List("SELECT * FROM document WHERE documenttypeid=57 AND shopid=@p0 AND documentdate=@p1 AND documentstatus=1", objCnn, InvId, Now.Date)
             If dt.Rows.Count > 0 Then
                 If LoadNewDocument(dt.Rows(0).Item("shopid"), dt.Rows(0).Item("DocumentID"), 0, 0, resultText) Then
                     DisableButton(docData)
@@ -734,15 +692,12 @@ Partial Class Inventory_CountStockByAudit
         If LoadNewDocument(CInt(Request.QueryString("DocumentShopID")), CInt(Request.QueryString("DocumentID")), 0, 0, resultText) Then
             Dim path As String = ConfigurationSettings.AppSettings("PathFileCountStock")
             Dim filename As String = ConfigurationSettings.AppSettings("FileUploadName")
-            Dim filenameNew As String = ""
             Dim HasFTP As Integer = CInt(ConfigurationSettings.AppSettings("HasFTP"))
             Dim FTPUser As String = ConfigurationSettings.AppSettings("FTPUserName")
             Dim FTPPassword As String = ConfigurationSettings.AppSettings("FTPPassword")
             Dim FTPPathSend As String = ConfigurationSettings.AppSettings("FTPPathSend")
             Dim ShopData As New ClsWebInventory.Shop_Data
-            Dim dt As New DataTable
-            Dim ftp As String = ""
-            ftp = ConfigurationSettings.AppSettings("FTPServer")
+            Dim ftp As String = ConfigurationSettings.AppSettings("FTPServer")
             ClsWebInventory.Shops.ShopInfo(objDB, objCnn, InvId, ShopData, resultText)
             filename = filename & "_" & ShopData.ProductLevelCode & "_" & docData.DocumentDate.ToString("yyMMdd", InvC)
             Dim TableTemp As String = ShopData.ProductLevelCode & "_" & docData.DocumentDate.ToString("yyMMdd", InvC)
@@ -770,20 +725,17 @@ Partial Class Inventory_CountStockByAudit
         If LoadNewDocument(CInt(Request.QueryString("DocumentShopID")), CInt(Request.QueryString("DocumentID")), 0, 0, resultText) Then
             Dim path As String = ConfigurationSettings.AppSettings("PathFileCountStock")
             Dim filename As String = ConfigurationSettings.AppSettings("FileDownloadName")
-            Dim filenameNew As String = ""
             Dim HasFTP As Integer = CInt(ConfigurationSettings.AppSettings("HasFTP"))
             Dim FTPUser As String = ConfigurationSettings.AppSettings("FTPUserName")
             Dim FTPPassword As String = ConfigurationSettings.AppSettings("FTPPassword")
             Dim FTPPathRecv As String = ConfigurationSettings.AppSettings("FTPPathRecv")
             Dim ShopData As New ClsWebInventory.Shop_Data
             Dim dtImportFileCountStock As New DataTable
-            Dim ftp As String = ""
-            ftp = ConfigurationSettings.AppSettings("FTPServer")
+            Dim ftp As String = ConfigurationSettings.AppSettings("FTPServer")
             ClsWebInventory.Shops.ShopInfo(objDB, objCnn, InvId, ShopData, resultText)
             filename = filename & "_" & ShopData.ProductLevelCode & "_" & docData.DocumentDate.ToString("yyMMdd", InvC)
             Dim TableTemp As String = ShopData.ProductLevelCode & "_" & docData.DocumentDate.ToString("yyMMdd", InvC)
 
-            Dim dt As New DataTable
             If HasFTP = 1 Then
                 If ftp <> "" Then
                     If ClsWebInventory.Documents.Document_GetFileFromFTP("ftp://" & ftp & "/", FTPPathRecv, FTPUser, FTPPassword, filename & ".txt", path, ClsWebInventory.Documents.FTPOption.Download, resultText) Then
@@ -869,7 +821,7 @@ Partial Class Inventory_CountStockByAudit
         Dim ShopData As New ClsWebInventory.Shop_Data
         Dim TableTemp As String = ""
         ClsWebInventory.Shops.ShopInfo(objDB, objCnn, InvId, ShopData, resultText)
-        filename = "CF" & filename & "_" & ShopData.ProductLevelCode & "_" & Now.Date.ToString("yyMMdd", InvC)
+        filename = "CF_" & ShopData.ProductLevelCode & "_" & Now.Date.ToString("yyMMdd", InvC)
         TableTemp = "CF" & ShopData.ProductLevelCode & "_" & Now.Date.ToString("yyMMdd", InvC)
         Try
             If File.Exists(path + filename + ".txt") Then
