@@ -160,9 +160,9 @@ Partial Class Inventory_CountStockByAudit
     Sub ShowReport(ByVal objDocData As POSInventoryPOROModule.Document_Data, ByVal actionBy As FocusControl)
         Dim indexList As Integer = 0
         Dim CTranferStylebg As String = ""
-        Dim CStyleDiscount As String = ""
+        Dim CStyleDiff As String = ""
         Dim CStyle As String = ""
-        Dim Amount As Decimal = 0
+        Dim DiffAmount As Decimal = 0
 
 
         If Request.QueryString("Action") IsNot Nothing Then
@@ -232,27 +232,27 @@ Partial Class Inventory_CountStockByAudit
             End If
             '----------------
             For z As Integer = 0 To objDocData.DocDetailList.Count - 1
-                Amount = 0
+                DiffAmount = 0
                 StrDocDetailAdd.Append("<tr class=""row1""" & CTranferStylebg & ">")
                 StrDocDetailAdd.Append("<td style=""text-align:center;"">" & z + 1 & "</td>")
                 StrDocDetailAdd.Append("<td style=""text-align:left;"">" & objDocData.DocDetailList(z).MaterialCode & "</td>")
                 StrDocDetailAdd.Append(" <td style=""text-align:left;"">" & objDocData.DocDetailList(z).MaterialName & "</td>")
                 StrDocDetailAdd.Append("<td style=""text-align:center;"">" & objDocData.DocDetailList(z).DiscountPercent.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
-                Amount = objDocData.DocDetailList(z).Amount - objDocData.DocDetailList(z).DiscountPercent
+                DiffAmount = objDocData.DocDetailList(z).Amount - objDocData.DocDetailList(z).DiscountPercent
                 If objDocData.DocDetailList(z).Amount = Decimal.Zero Then
                     CStyle = "color:red;"
                 Else
                     CStyle = ""
                 End If
                 StrDocDetailAdd.Append("<td style=""text-align:center;" & CStyle & """>" & objDocData.DocDetailList(z).Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
-                If Amount < Decimal.Zero Then
-                    CStyleDiscount = "color:red;"
-                ElseIf Amount > Decimal.Zero Then
-                    CStyleDiscount = "color:blue;"
+                If DiffAmount < Decimal.Zero Then
+                    CStyleDiff = "color:red;"
+                ElseIf DiffAmount > Decimal.Zero Then
+                    CStyleDiff = "color:blue;"
                 Else
-                    CStyleDiscount = ""
+                    CStyleDiff = ""
                 End If
-                StrDocDetailAdd.Append("<td style=""text-align:center;" & CStyleDiscount & """>" & Amount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
+                StrDocDetailAdd.Append("<td style=""text-align:center;" & CStyleDiff & """>" & DiffAmount.ToString(formatObject.MaterialQtyFormat, InvC) & "</td>")
                 StrDocDetailAdd.Append("<td style=""text-align:left;"">" & objDocData.DocDetailList(z).UnitName & "</td>")
                 StrDocDetailAdd.Append("<td></td>")
                 StrDocDetailAdd.Append("</tr>")
@@ -302,7 +302,7 @@ Partial Class Inventory_CountStockByAudit
         Return ShopName
     End Function
     Sub DisableButton(ByVal docData As POSInventoryPOROModule.Document_Data)
-        Dim OnclickApprove As String = "window.open('SearchDocument.aspx?RequestFormID=CountStockByAudit&DocumentTypeID=57&DocumentID=" + hdfDocumentID.Value + "&DocumentShopID=" + hdfDocumentShopID.Value + pms_url + "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
+        Dim OpenSearchDocument As String = "window.open('SearchDocument.aspx?RequestFormID=CountStockByAudit&DocumentTypeID=57&DocumentID=" + hdfDocumentID.Value + "&DocumentShopID=" + hdfDocumentShopID.Value + pms_url + "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
         btnAppove.Attributes("onclick") = "if (! confirm('" & msgApprove & "')) return false;"
         btnCancelDocment.Attributes("onclick") = "if (! confirm('" & msgCancel & "')) return false;"
         btnDelete.Attributes("onclick") = "if (! confirm('" & msgDelete & "')) return false;"
@@ -337,7 +337,7 @@ Partial Class Inventory_CountStockByAudit
                 btnAppove.Style.Add("display", "none")
                 btnCancelDocment.Style.Add("display", "none")
                 btnDownloadFile.Style.Add("display", "none")
-                Page.ClientScript.RegisterStartupScript(Me.GetType, "KEY", OnclickApprove, True)
+                Page.ClientScript.RegisterStartupScript(Me.GetType, "KEY", OpenSearchDocument, True)
             Case 1
                 'สถานะ 1 : saved คือ สร้างเอกสารและ save แล้ว ยังไม่ approve
                 btnCreateDocument.Disabled = False
@@ -434,9 +434,9 @@ Partial Class Inventory_CountStockByAudit
     End Sub
     Public Function StaffInfo(ByVal staffId As Integer) As String
         Dim staff As ClsWebInventory.Staff_Data
-        Dim StaffName As String = ""
+        Dim msg As String = ""
         Dim result As String = ""
-        If ClsWebInventory.Staffs.StaffInfo(objDB, objCnn, staffId, staff, StaffName) Then
+        If ClsWebInventory.Staffs.StaffInfo(objDB, objCnn, staffId, staff, msg) Then
             result = staff.StaffFirstName & "  " & staff.StaffLastName
         Else
             result = ""
@@ -500,8 +500,8 @@ Partial Class Inventory_CountStockByAudit
     End Sub
 
     Protected Sub btnSeachDocument_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSeachDocument.ServerClick
-        Dim OnclickApprove As String = "window.open('SearchDocument.aspx?RequestFormID=CountStockByAudit&DocumentTypeID=57&DocumentID=" + hdfDocumentID.Value + "&DocumentShopID=" + hdfDocumentShopID.Value + pms_url + "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
-        Page.ClientScript.RegisterStartupScript(Me.GetType, "KEY", OnclickApprove, True)
+        Dim OpenSearchDocument As String = "window.open('SearchDocument.aspx?RequestFormID=CountStockByAudit&DocumentTypeID=57&DocumentID=" + hdfDocumentID.Value + "&DocumentShopID=" + hdfDocumentShopID.Value + pms_url + "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
+        Page.ClientScript.RegisterStartupScript(Me.GetType, "KEY", OpenSearchDocument, True)
     End Sub
 
     Protected Sub btnAppove_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnAppove.ServerClick
