@@ -302,7 +302,7 @@ Partial Class Inventory_CountStockByAudit
         Return ShopName
     End Function
     Sub DisableButton(ByVal docData As POSInventoryPOROModule.Document_Data)
-        Dim OpenSearchDocument As String = "window.open('SearchDocument.aspx?RequestFormID=CountStockByAudit&DocumentTypeID=57&DocumentID=" + hdfDocumentID.Value + "&DocumentShopID=" + hdfDocumentShopID.Value + pms_url + "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
+        Dim OpenSearchDocument As String = "window.open('SearchDocument.aspx?RequestFormID=CountStockByAudit&DocumentTypeID=" & DocumentTypeID & "&DocumentID=" + hdfDocumentID.Value + "&DocumentShopID=" + hdfDocumentShopID.Value + pms_url + "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
         btnAppove.Attributes("onclick") = "if (! confirm('" & msgApprove & "')) return false;"
         btnCancelDocment.Attributes("onclick") = "if (! confirm('" & msgCancel & "')) return false;"
         btnDelete.Attributes("onclick") = "if (! confirm('" & msgDelete & "')) return false;"
@@ -500,7 +500,7 @@ Partial Class Inventory_CountStockByAudit
     End Sub
 
     Protected Sub btnSeachDocument_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSeachDocument.ServerClick
-        Dim OpenSearchDocument As String = "window.open('SearchDocument.aspx?RequestFormID=CountStockByAudit&DocumentTypeID=57&DocumentID=" + hdfDocumentID.Value + "&DocumentShopID=" + hdfDocumentShopID.Value + pms_url + "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
+        Dim OpenSearchDocument As String = "window.open('SearchDocument.aspx?RequestFormID=CountStockByAudit&DocumentTypeID=" & DocumentTypeID & "&DocumentID=" + hdfDocumentID.Value + "&DocumentShopID=" + hdfDocumentShopID.Value + pms_url + "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
         Page.ClientScript.RegisterStartupScript(Me.GetType, "KEY", OpenSearchDocument, True)
     End Sub
 
@@ -600,7 +600,7 @@ Partial Class Inventory_CountStockByAudit
         Dim ListStockCount As DataTable
         Dim SessID As String = Session.SessionID
         If ClsWebInventory.Documents.Document_CheckInitailStock(objDB, objCnn, StartDate, InvId) Then
-            Dim dt As DataTable = objDB.List("SELECT * FROM document WHERE documenttypeid=57 AND shopid=@p0 AND documentdate=@p1 AND documentstatus=1", objCnn, InvId, Now.Date)
+            Dim dt As DataTable = objDB.List("SELECT * FROM document WHERE documenttypeid=@p2 AND shopid=@p0 AND documentdate=@p1 AND documentstatus=1", objCnn, InvId, Now.Date, DocumentTypeID)
             If dt.Rows.Count > 0 Then
                 If LoadNewDocument(dt.Rows(0).Item("shopid"), dt.Rows(0).Item("DocumentID"), 0, 0, resultText) Then
                     DisableButton(docData)
